@@ -457,7 +457,7 @@ Public Class FormTools
     ''' </summary>
     Public Sub Propergatecheckboxes(ByVal frm As Form, ByVal st_sql As String, ByVal st_connectionstring As String)
         dbtool.connectionstring = st_connectionstring
-        dt = dbtool.get_dt(st_sql)
+        dt = dbtool.dt(st_sql)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
         Dim font_name As String = ""
         Dim chk As CheckBox
@@ -513,7 +513,7 @@ Public Class FormTools
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
         Dim font_name As String = ""
         dbtool.connectionstring = st_connectionstring
-        dt = dbtool.get_dt(st_sql)
+        dt = dbtool.dt(st_sql)
         Dim ctrls1 As System.Windows.Forms.Control
         Dim chk As CheckBox
         Dim ctrls2 As System.Windows.Forms.Control
@@ -551,7 +551,7 @@ Public Class FormTools
 #Region "Combos"
     Public Sub Propergatecomboboxes(ByVal frm As Form, ByVal st_sql As String, ByVal st_connectionstring As String)
         dbtool.connectionstring = st_connectionstring
-        dt = dbtool.get_dt(st_sql)
+        dt = dbtool.dt(st_sql)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
         Dim font_name As String = ""
         Dim cmb As ComboBox
@@ -570,7 +570,7 @@ Public Class FormTools
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
         Dim font_name As String = ""
         dbtool.connectionstring = st_connectionstring
-        dt = dbtool.get_dt(st_sql)
+        dt = dbtool.dt(st_sql)
         Dim ctrls1 As System.Windows.Forms.Control
         Dim cmb As ComboBox
         Dim ctrls2 As System.Windows.Forms.Control
@@ -776,7 +776,7 @@ Public Class FormTools
         Dim arraylcount As Integer = 0
         Dim arraylcount1 As Integer = 0
         dbtool.connectionstring = st_connectionstring
-        dt = dbtool.get_dt(st_sql)
+        dt = dbtool.dt(st_sql)
         ' Set before DataSource so it governs the columns created for this binding. With the
         ' default False, no columns come from dt, so the indexes queued by gridcolum must refer to
         ' columns the grid already has.
@@ -853,7 +853,7 @@ Public Class FormTools
     ''' </summary>
     Public Sub Docombo(ByVal cmb As ComboBox, ByVal St_sql As String, ByVal st_connectionstring As String, ByVal DisplayMember As String, ByVal ValueMember As String)
         dbtool.connectionstring = st_connectionstring
-        dt = dbtool.get_dt(St_sql)
+        dt = dbtool.dt(St_sql)
         cmb.DataSource = dt
         cmb.DisplayMember = DisplayMember
         cmb.ValueMember = ValueMember
@@ -1067,7 +1067,7 @@ Public Class FormTools
     End Sub
     Public Sub Propergatetextboxes(ByVal frm As Form, ByVal st_sql As String, ByVal st_connectionstring As String)
         dbtool.connectionstring = st_connectionstring
-        dt = dbtool.get_dt(st_sql)
+        dt = dbtool.dt(st_sql)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
         Dim font_name As String = ""
         Dim font As TextBox
@@ -1123,7 +1123,7 @@ Public Class FormTools
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
         Dim font_name As String = ""
         dbtool.connectionstring = st_connectionstring
-        dt = dbtool.get_dt(st_sql)
+        dt = dbtool.dt(st_sql)
         Dim ctrls1 As System.Windows.Forms.Control
         Dim font As TextBox
         Dim ctrls2 As System.Windows.Forms.Control
