@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 ''' <summary>
 ''' Runs SQL text on connectionstring. The "@name", value pairs in injectarraylist go with the next
 ''' command that runs as its parameters, and are emptied once it has run.

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 ''' <summary>
 ''' Shared state behind StoredProcedures: the connection, the procedure name and the three queues of
 ''' parameters, each four entries a parameter, with its counter.

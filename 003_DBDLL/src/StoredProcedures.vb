@@ -69,8 +69,9 @@ Public Class StoredProcedures
     End Sub
 
     ''' <summary>
-    ''' Runs the named procedure with every queued parameter. If the connection check fails, nothing
-    ''' runs and the result holds only bo_ok, which is False.
+    ''' Runs the named procedure with every queued parameter. The result holds each return value, then
+    ''' each output parameter's value, in the order they were queued. If the connection check fails,
+    ''' nothing runs and the result holds only bo_ok, which is False.
     ''' </summary>
     Public Function execurestoreprocedure() As System.Collections.ArrayList Implements StoredProceduresInterface.execurestoreprocedure
         Dim Return_SArray As New ArrayList
@@ -203,8 +204,11 @@ Public Class StoredProcedures
 
             pt = re_po
             Return_SArray.Add(cmd.Parameters.Item(GlobalItems.setstoreparameterret.Item(pt)).Value)
-            re_po += 1
+            re_po += 4
 
+        Next
+        For oParam = 1 To GlobalItems.lo_storeparamout
+            Return_SArray.Add(outparam(oParam).Value)
         Next
         GlobalItems.closesqlconnection()
         GlobalItems.clearstoreprocedureparamiters()
