@@ -1,0 +1,8 @@
+Module Program
+
+    <STAThread>
+    Sub Main()
+        Application.Run(New MainForm)
+    End Sub
+
+End Module
