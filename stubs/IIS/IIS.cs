@@ -15,7 +15,6 @@ namespace System.DirectoryServices
     internal class MetabaseNode
     {
         public string Name, SchemaClassName;
-        public MetabaseNode Parent;
         public List<MetabaseNode> Children = new List<MetabaseNode>();
         public Dictionary<string, List<object>> Properties = new Dictionary<string, List<object>>(StringComparer.OrdinalIgnoreCase);
 
@@ -23,7 +22,6 @@ namespace System.DirectoryServices
         {
             Name = name;
             SchemaClassName = schemaClassName;
-            Parent = parent;
             if (parent != null) parent.Children.Add(this);
         }
 
