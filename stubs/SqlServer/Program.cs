@@ -211,7 +211,8 @@ class Session
                 return returns.Groups[1].Value.Trim().Length == 0 ? 0 : Convert.ToInt32(Scalar("SELECT " + returns.Groups[1].Value, vars));
             if (assign.Success)
             {
-                using SqliteDataReader reader = Command("SELECT " + assign.Groups[2].Value, vars).ExecuteReader();
+                using SqliteCommand command = Command("SELECT " + assign.Groups[2].Value, vars);
+                using SqliteDataReader reader = command.ExecuteReader();
                 if (reader.Read()) vars[assign.Groups[1].Value] = reader.IsDBNull(0) ? null : reader.GetValue(0);
             }
             else if (statement.Length > 0) Execute(statement, vars, DoneInProc);
