@@ -71,7 +71,8 @@ Public Class StoredProcedures
     ''' <summary>
     ''' Runs the named procedure with every queued parameter. The result holds each return value, then
     ''' each output parameter's value, in the order they were queued. If the connection check fails,
-    ''' nothing runs and the result holds only bo_ok, which is False.
+    ''' nothing runs and the result holds only bo_ok, which is False. Either way, and when the call
+    ''' raises, the queued parameters are cleared and the connection is closed.
     ''' </summary>
     Public Function execurestoreprocedure() As System.Collections.ArrayList Implements StoredProceduresInterface.execurestoreprocedure
         Dim Return_SArray As New ArrayList
@@ -111,109 +112,116 @@ Public Class StoredProcedures
 
         GlobalItems.opensqlconnection()
         If GlobalItems.bo_ok = False Then
+            GlobalItems.clearstoreprocedureparamiters()
+            GlobalItems.clearstoreprocedureparamitersout()
+            GlobalItems.clearstoreprocedureparamitersret()
 
             Return_SArray.Add(GlobalItems.bo_ok)
 
             Return Return_SArray
         End If
-        Dim reader As SqlDataReader
-        cmd = GlobalItems.conn.CreateCommand
-        cmd.CommandType = CommandType.StoredProcedure
-        cmd.CommandText = GlobalItems.m_Storeprocedurename
+        Dim reader As SqlDataReader = Nothing
+        Try
+            cmd = GlobalItems.conn.CreateCommand
+            cmd.CommandType = CommandType.StoredProcedure
+            cmd.CommandText = GlobalItems.m_Storeprocedurename
 
-        pt = 0
+            pt = 0
 
-        ' Parameter k starts at 4*(k-1); the third one starts at 8, so its length sits at 11.
-        For iParam = 1 To GlobalItems.lo_storeparam
-            pt = pm_startingparam
-            Select Case GlobalItems.setstorparramiter.Item(pt + 3)
+            ' Parameter k starts at 4*(k-1); the third one starts at 8, so its length sits at 11.
+            For iParam = 1 To GlobalItems.lo_storeparam
+                pt = pm_startingparam
+                Select Case GlobalItems.setstorparramiter.Item(pt + 3)
 
-                ' A length of 0 adds the parameter without a size.
-                Case = 0
+                    ' A length of 0 adds the parameter without a size.
+                    Case = 0
 
-                    param(iParam) = cmd.Parameters.Add(GlobalItems.setstorparramiter.Item(pt), GlobalItems.setstorparramiter.Item(pt + 1))
-                Case Else
-
-
-                    param(iParam) = cmd.Parameters.Add(GlobalItems.setstorparramiter.Item(pt), GlobalItems.setstorparramiter.Item(pt + 1), GlobalItems.setstorparramiter.Item(pt + 3))
-
-            End Select
-
-            param(iParam).Direction = ParameterDirection.Input
-            ' pm_startingparam still equals pt here, so this reads the value slot.
-            param(iParam).Value = GlobalItems.setstorparramiter.Item(pm_startingparam + 2)
-            pm_startingparam += 4
-        Next
-        '---------------------------------OUT -------------------
-        pt = 0
-        For oParam = 1 To GlobalItems.lo_storeparamout
-
-            pt = o_po
-            Select Case GlobalItems.setstoreparameterout.Item(pt + 3)
-
-                Case = 0
-
-                    outparam(oParam) = cmd.Parameters.Add(GlobalItems.setstoreparameterout.Item(pt), GlobalItems.setstoreparameterout.Item(pt + 1))
-                Case Else
+                        param(iParam) = cmd.Parameters.Add(GlobalItems.setstorparramiter.Item(pt), GlobalItems.setstorparramiter.Item(pt + 1))
+                    Case Else
 
 
-                    outparam(oParam) = cmd.Parameters.Add(GlobalItems.setstoreparameterout.Item(pt), GlobalItems.setstoreparameterout.Item(pt + 1), GlobalItems.setstoreparameterout.Item(pt + 3))
+                        param(iParam) = cmd.Parameters.Add(GlobalItems.setstorparramiter.Item(pt), GlobalItems.setstorparramiter.Item(pt + 1), GlobalItems.setstorparramiter.Item(pt + 3))
 
-            End Select
+                End Select
 
+                param(iParam).Direction = ParameterDirection.Input
+                ' pm_startingparam still equals pt here, so this reads the value slot.
+                param(iParam).Value = GlobalItems.setstorparramiter.Item(pm_startingparam + 2)
+                pm_startingparam += 4
+            Next
+            '---------------------------------OUT -------------------
+            pt = 0
+            For oParam = 1 To GlobalItems.lo_storeparamout
 
-            outparam(oParam).Direction = ParameterDirection.Output
-            o_po = o_po + 4
-        Next
+                pt = o_po
+                Select Case GlobalItems.setstoreparameterout.Item(pt + 3)
 
-        '-----------------------------RETURN----------------------------
-        pt = 0
-        For pop = 1 To GlobalItems.lo_storeparamret
-            pt = re_po
-            Select Case GlobalItems.setstoreparameterret.Item(pt + 3)
+                    Case = 0
 
-                Case = 0
-
-                    returnparam(pop) = cmd.Parameters.Add(GlobalItems.setstoreparameterret.Item(pt), GlobalItems.setstoreparameterret.Item(pt + 1))
-                Case Else
-
-
-                    returnparam(pop) = cmd.Parameters.Add(GlobalItems.setstoreparameterret.Item(pt), GlobalItems.setstoreparameterret.Item(pt + 1), GlobalItems.setstoreparameterret.Item(pt + 3))
-
-            End Select
-
-            returnparam(pop).Direction = ParameterDirection.ReturnValue
-
-            re_po = re_po + 4
-        Next
-
-        ' The rows are read to the end and the reader is closed first, because ADO.NET fills
-        ' output and return values only after the reader closes.
-        reader = cmd.ExecuteReader
-
-        Do While reader.Read
-
-        Loop
-        reader.Close()
-
-        re_po = 0
-        pt = 0
+                        outparam(oParam) = cmd.Parameters.Add(GlobalItems.setstoreparameterout.Item(pt), GlobalItems.setstoreparameterout.Item(pt + 1))
+                    Case Else
 
 
-        For pop = 1 To GlobalItems.lo_storeparamret
+                        outparam(oParam) = cmd.Parameters.Add(GlobalItems.setstoreparameterout.Item(pt), GlobalItems.setstoreparameterout.Item(pt + 1), GlobalItems.setstoreparameterout.Item(pt + 3))
 
-            pt = re_po
-            Return_SArray.Add(cmd.Parameters.Item(GlobalItems.setstoreparameterret.Item(pt)).Value)
-            re_po += 4
+                End Select
 
-        Next
-        For oParam = 1 To GlobalItems.lo_storeparamout
-            Return_SArray.Add(outparam(oParam).Value)
-        Next
-        GlobalItems.closesqlconnection()
-        GlobalItems.clearstoreprocedureparamiters()
-        GlobalItems.clearstoreprocedureparamitersout()
-        GlobalItems.clearstoreprocedureparamitersret()
+
+                outparam(oParam).Direction = ParameterDirection.Output
+                o_po = o_po + 4
+            Next
+
+            '-----------------------------RETURN----------------------------
+            pt = 0
+            For pop = 1 To GlobalItems.lo_storeparamret
+                pt = re_po
+                Select Case GlobalItems.setstoreparameterret.Item(pt + 3)
+
+                    Case = 0
+
+                        returnparam(pop) = cmd.Parameters.Add(GlobalItems.setstoreparameterret.Item(pt), GlobalItems.setstoreparameterret.Item(pt + 1))
+                    Case Else
+
+
+                        returnparam(pop) = cmd.Parameters.Add(GlobalItems.setstoreparameterret.Item(pt), GlobalItems.setstoreparameterret.Item(pt + 1), GlobalItems.setstoreparameterret.Item(pt + 3))
+
+                End Select
+
+                returnparam(pop).Direction = ParameterDirection.ReturnValue
+
+                re_po = re_po + 4
+            Next
+
+            ' The rows are read to the end and the reader is closed first, because ADO.NET fills
+            ' output and return values only after the reader closes.
+            reader = cmd.ExecuteReader
+
+            Do While reader.Read
+
+            Loop
+            reader.Close()
+
+            re_po = 0
+            pt = 0
+
+
+            For pop = 1 To GlobalItems.lo_storeparamret
+
+                pt = re_po
+                Return_SArray.Add(cmd.Parameters.Item(GlobalItems.setstoreparameterret.Item(pt)).Value)
+                re_po += 4
+
+            Next
+            For oParam = 1 To GlobalItems.lo_storeparamout
+                Return_SArray.Add(outparam(oParam).Value)
+            Next
+        Finally
+            If reader IsNot Nothing Then reader.Close()
+            GlobalItems.closesqlconnection()
+            GlobalItems.clearstoreprocedureparamiters()
+            GlobalItems.clearstoreprocedureparamitersout()
+            GlobalItems.clearstoreprocedureparamitersret()
+        End Try
 
 
         Return Return_SArray
