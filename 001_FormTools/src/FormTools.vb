@@ -435,7 +435,8 @@ Public Class FormTools
 
     ''' <summary>
     ''' CBool accepts Boolean values, numbers (0 is False, anything else True) and "True"/"False"
-    ''' text. A DBNull or other text fails, and the box keeps its old state.
+    ''' text. Each box is unchecked before its lookup, so a DBNull, other text, a missing column or
+    ''' no rows leaves it unchecked instead of showing the previous record's state.
     ''' </summary>
     Public Sub Propergatecheckboxes(ByVal frm As Form, ByVal dt As DataTable)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
@@ -446,6 +447,7 @@ Public Class FormTools
                 chk = ctrls
                 font_name = Mid(chk.Name, 5, Len(chk.Name))
                 Try
+                    chk.Checked = False
                     chk.Checked = CBool(dt.Rows(0).Item(font_name))
                 Catch ex As Exception
                 End Try
@@ -466,6 +468,7 @@ Public Class FormTools
                 chk = ctrls
                 font_name = Mid(chk.Name, 5, Len(chk.Name))
                 Try
+                    chk.Checked = False
                     chk.Checked = CBool(dt.Rows(0).Item(font_name))
                 Catch ex As Exception
                 End Try
@@ -487,6 +490,7 @@ Public Class FormTools
                             chk = ctrls1
                             font_name = Mid(chk.Name, 5, Len(chk.Name))
                             Try
+                                chk.Checked = False
                                 chk.Checked = CBool(dt.Rows(0).Item(font_name))
                             Catch ex As Exception
                             End Try
@@ -500,6 +504,7 @@ Public Class FormTools
                             chk1 = ctrls2
                             font_name = Mid(chk1.Name, 5, Len(chk1.Name))
                             Try
+                                chk1.Checked = False
                                 chk1.Checked = CBool(dt.Rows(0).Item(font_name))
                             Catch ex As Exception
                             End Try
@@ -560,6 +565,9 @@ Public Class FormTools
                 cmb = ctrls
                 font_name = Mid(cmb.Name, 5, Len(cmb.Name))
                 Try
+                    ' Set twice: a bound combo turns the first -1 back to its first item.
+                    cmb.SelectedIndex = -1
+                    cmb.SelectedIndex = -1
                     cmb.SelectedValue = dt.Rows(0).Item(font_name)
                 Catch ex As Exception
                 End Try
@@ -607,7 +615,8 @@ Public Class FormTools
 
     ''' <summary>
     ''' SelectedValue can only be set once the combo has a bound list and a ValueMember (see
-    ''' Docombo). Otherwise the assignment fails and is swallowed here.
+    ''' Docombo). Otherwise the assignment fails and is swallowed here. Each combo's selection is
+    ''' cleared before its lookup, so a failure leaves nothing selected instead of the previous record.
     ''' </summary>
     Public Sub Propergatecomboboxes(ByVal frm As Form, ByVal dt As DataTable)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
@@ -618,6 +627,8 @@ Public Class FormTools
                 cmb = ctrls
                 font_name = Mid(cmb.Name, 5, Len(cmb.Name))
                 Try
+                    cmb.SelectedIndex = -1
+                    cmb.SelectedIndex = -1
                     cmb.SelectedValue = dt.Rows(0).Item(font_name)
                 Catch ex As Exception
                 End Try
@@ -639,6 +650,8 @@ Public Class FormTools
                             cmb = ctrls1
                             font_name = Mid(cmb.Name, 5, Len(cmb.Name))
                             Try
+                                cmb.SelectedIndex = -1
+                                cmb.SelectedIndex = -1
                                 cmb.SelectedValue = dt.Rows(0).Item(font_name)
                             Catch ex As Exception
                             End Try
@@ -653,6 +666,8 @@ Public Class FormTools
                             cmb1 = ctrls2
                             font_name = Mid(cmb1.Name, 5, Len(cmb1.Name))
                             Try
+                                cmb1.SelectedIndex = -1
+                                cmb1.SelectedIndex = -1
                                 cmb1.SelectedValue = dt.Rows(0).Item(font_name)
                             Catch ex As Exception
                             End Try
@@ -787,22 +802,25 @@ Public Class FormTools
         grd.AllowUserToResizeColumns = AllowUserToResizeColumns
         grd.AllowUserToOrderColumns = AllowUserToOrderColumns
         arraylcount = 0
-        If columarraycounter >= 1 Then
-            For i = 1 To columarraycounter
-                ' arraylcount advances by 4 per column, so +3 is the index, +0 the header, +1 the
-                ' visibility and +2 the width.
-                arraylcount1 = columarray(arraylcount + 3)
-                grd.Columns(arraylcount1).HeaderText = columarray(arraylcount)
-                grd.Columns(arraylcount1).Visible = columarray(arraylcount + 1)
-                grd.Columns(arraylcount1).Width = columarray(arraylcount + 2)
-                arraylcount = arraylcount + 4
-            Next i
-        End If
-        grd.Refresh()
-        ' Clearing here ties the queued settings to this one grid, so settings for the next grid
-        ' must be queued after this call. If a queued index does not exist, the exception skips
-        ' this line and the entries carry over to the next call.
-        clearcolumarray()
+        Try
+            If columarraycounter >= 1 Then
+                For i = 1 To columarraycounter
+                    ' arraylcount advances by 4 per column, so +3 is the index, +0 the header, +1 the
+                    ' visibility and +2 the width.
+                    arraylcount1 = columarray(arraylcount + 3)
+                    grd.Columns(arraylcount1).HeaderText = columarray(arraylcount)
+                    grd.Columns(arraylcount1).Visible = columarray(arraylcount + 1)
+                    grd.Columns(arraylcount1).Width = columarray(arraylcount + 2)
+                    arraylcount = arraylcount + 4
+                Next i
+            End If
+            grd.Refresh()
+        Finally
+            ' Clearing here ties the queued settings to this one grid, so settings for the next grid
+            ' must be queued after this call. It runs even when a queued index does not exist, so a
+            ' bad entry does not carry over to the next call.
+            clearcolumarray()
+        End Try
 
     End Sub
     Public Sub grid(ByVal grd As DataGridView, ByVal dt As DataTable, Optional ByVal AutoGenerateColumns As Boolean = False, Optional ByVal AllowUserToDeleteRows As Boolean = False, Optional ByVal AllowUserToAddRows As Boolean = False, Optional ByVal AllowUserToResizeColumns As Boolean = False, Optional ByVal AllowUserToOrderColumns As Boolean = False)
@@ -818,17 +836,20 @@ Public Class FormTools
         grd.AllowUserToResizeColumns = AllowUserToResizeColumns
         grd.AllowUserToOrderColumns = AllowUserToOrderColumns
         arraylcount = 0
-        If columarraycounter >= 1 Then
-            For i = 1 To columarraycounter
-                arraylcount1 = columarray(arraylcount + 3)
-                grd.Columns(arraylcount1).HeaderText = columarray(arraylcount)
-                grd.Columns(arraylcount1).Visible = columarray(arraylcount + 1)
-                grd.Columns(arraylcount1).Width = columarray(arraylcount + 2)
-                arraylcount = arraylcount + 4
-            Next i
-        End If
-        grd.Refresh()
-        clearcolumarray()
+        Try
+            If columarraycounter >= 1 Then
+                For i = 1 To columarraycounter
+                    arraylcount1 = columarray(arraylcount + 3)
+                    grd.Columns(arraylcount1).HeaderText = columarray(arraylcount)
+                    grd.Columns(arraylcount1).Visible = columarray(arraylcount + 1)
+                    grd.Columns(arraylcount1).Width = columarray(arraylcount + 2)
+                    arraylcount = arraylcount + 4
+                Next i
+            End If
+            grd.Refresh()
+        Finally
+            clearcolumarray()
+        End Try
     End Sub
 
 #End Region
@@ -1046,9 +1067,9 @@ Public Class FormTools
 
 #Region "Propergate"
     ''' <summary>
-    ''' There is no Clear before assigning, so when a lookup fails (missing column, DBNull value, no
-    ''' rows) the box keeps its old text. The column name is the control name without its first four
-    ''' characters.
+    ''' Each box is cleared before its lookup, so when the lookup fails (missing column, DBNull value,
+    ''' no rows) the box is left blank instead of showing the previous record. The column name is the
+    ''' control name without its first four characters.
     ''' </summary>
     Public Sub Propergatetextboxes(ByVal frm As Form, ByVal dt As DataTable)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
@@ -1059,6 +1080,7 @@ Public Class FormTools
                 font = ctrls
                 font_name = Mid(font.Name, 5, Len(font.Name))
                 Try
+                    font.Clear()
                     font.Text = dt.Rows(0).Item(font_name)
                 Catch ex As Exception
                 End Try
@@ -1076,6 +1098,7 @@ Public Class FormTools
                 font = ctrls
                 font_name = Mid(font.Name, 5, Len(font.Name))
                 Try
+                    font.Clear()
                     font.Text = dt.Rows(0).Item(font_name)
                 Catch ex As Exception
                 End Try
@@ -1097,6 +1120,7 @@ Public Class FormTools
                             font = ctrls1
                             font_name = Mid(font.Name, 5, Len(font.Name))
                             Try
+                                font.Clear()
                                 font.Text = dt.Rows(0).Item(font_name)
                             Catch ex As Exception
                             End Try
@@ -1110,6 +1134,7 @@ Public Class FormTools
                             fonta1 = ctrls2
                             font_name = Mid(fonta1.Name, 5, Len(fonta1.Name))
                             Try
+                                fonta1.Clear()
                                 fonta1.Text = dt.Rows(0).Item(font_name)
                             Catch ex As Exception
                             End Try

@@ -126,7 +126,7 @@ Public Class FormToolsTests
         tools.Propergatecomboboxes(frm, table, "pnlTwo")
         Assert.Equal("2|2|2|1", Read(frm, "cmb_", Function(c) c.SelectedValue))
         tools.Propergatecomboboxes(frm, New DataTable)
-        Assert.Equal("2|2|2|1", Read(frm, "cmb_", Function(c) c.SelectedValue))
+        Assert.Equal("|2|2|1", Read(frm, "cmb_", Function(c) c.SelectedValue))
     End Sub
 
     <Fact>
@@ -331,17 +331,18 @@ Public Class FormToolsTests
         Next
         tools.PropergateLables(frm, Row("n", "c", "z", "t"))
         tools.Propergatetextboxes(frm, Row("n", "c", "z", "t"))
-        Assert.Equal("n old n old", String.Join(" ", frm.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+        Assert.Equal("n old n ", String.Join(" ", frm.Controls.Cast(Of Control).Select(Function(c) c.Text)))
     End Sub
 
     <Fact>
     Public Sub FailuresAreSwallowedWhereTheCodeHasATryAndRaisedWhereItHasNone()
         Dim texts = MakeForm(Of TextBox)("txt_")
         SetAll(texts, "txt_", Sub(c) c.Text = "old")
-        tools.Propergatetextboxes(texts, New DataTable, "ALL")
-        Assert.Equal("old|old|old|old", Read(texts, "txt_", Function(c) c.Text))
+        tools.Propergatetextboxes(texts, New DataTable, "pnlOne")
+        tools.Propergatetextboxes(texts, New DataTable)
+        Assert.Equal("||old|old", Read(texts, "txt_", Function(c) c.Text))
         Assert.ThrowsAny(Of ArgumentException)(Sub() tools.Propergatetextboxes(texts, "SELECT 'c' AS City", connection, "ALL"))
-        Assert.Equal("old|c|old|old", Read(texts, "txt_", Function(c) c.Text))
+        Assert.Equal("|c|old|old", Read(texts, "txt_", Function(c) c.Text))
 
         Dim masks = MakeForm(Of MaskedTextBox)("msk_")
         SetAll(masks, "msk_", Sub(c) c.Text = "old")
@@ -349,7 +350,10 @@ Public Class FormToolsTests
         Assert.Equal("old||old|old", Read(masks, "msk_", Function(c) c.Text))
 
         Dim checks = MakeForm(Of CheckBox)("chk_")
+        SetAll(checks, "chk_", Sub(c) c.Checked = True)
         tools.Propergatecheckboxes(checks, New DataTable, "ALL")
+        tools.Propergatecheckboxes(checks, New DataTable)
+        Assert.Equal("False|False|False|True", Read(checks, "chk_", Function(c) c.Checked))
         Assert.ThrowsAny(Of ArgumentException)(Sub() tools.Propergatecheckboxes(checks, "SELECT 1 AS Other", connection, "pnlOne"))
         Dim combos = MakeForm(Of ComboBox)("cmb_")
         tools.Propergatecomboboxes(combos, New DataTable, "ALL")
