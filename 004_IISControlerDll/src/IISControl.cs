@@ -102,16 +102,17 @@ namespace IISControlerDll
                 List<string> websitenamelist = new List<string>();
                 try
                 {
-                    DirectoryEntry d = getDirectoryEntry("IIS://" + m_websiteaddress + "/W3SVC");
-                    foreach (DirectoryEntry de in d.Children)
-                        if (de.SchemaClassName == "IIsWebServer")
-                            websitenamelist.Add(de.Properties["ServerComment"].Value.ToString());
+                    using (DirectoryEntry d = getDirectoryEntry("IIS://" + m_websiteaddress + "/W3SVC"))
+                        foreach (DirectoryEntry de in d.Children)
+                            using (de)
+                                if (de.SchemaClassName == "IIsWebServer")
+                                    websitenamelist.Add(de.Properties["ServerComment"].Value.ToString());
                 }
                 catch (Exception ee)
                 {
-                    // On any failure, the exception message is returned as if it were a site name,
-                    // so callers cannot tell an error from a site list by type.
-                    websitenamelist.Add(ee.Message.ToString());
+                    // On any failure, the exception's message is raised to the caller, never
+                    // returned as if it were a site name.
+                    throw new Exception(ee.Message.ToString(), ee);
                 }
                 return websitenamelist.ToArray();
             }
@@ -129,14 +130,16 @@ namespace IISControlerDll
                 throw new Exception("Please enter site ID");
 
             String entryPath = "IIS://" + m_websiteaddress + "/w3svc/" + SiteID;
-            DirectoryEntry iis = new DirectoryEntry(entryPath, m_username, m_password);
-            DirectoryEntry vdir = new DirectoryEntry(entryPath + "/Root", m_username, m_password);
-            PropertyValueCollection bindings = iis.Properties["ServerBindings"];
-            PropertyCollection properties = vdir.Properties;
-
-            foreach (object Obj in bindings)
+            using (DirectoryEntry iis = new DirectoryEntry(entryPath, m_username, m_password))
+            using (DirectoryEntry vdir = new DirectoryEntry(entryPath + "/Root", m_username, m_password))
             {
-                hostheaderlist.Add(Obj.ToString());
+                PropertyValueCollection bindings = iis.Properties["ServerBindings"];
+                PropertyCollection properties = vdir.Properties;
+
+                foreach (object Obj in bindings)
+                {
+                    hostheaderlist.Add(Obj.ToString());
+                }
             }
 
             return hostheaderlist.ToArray();
@@ -165,14 +168,16 @@ namespace IISControlerDll
         public string setSiteStatus()
         {
             string status = "unknown";
-            DirectoryEntry entry = getDirectoryEntry("IIS://" + m_websiteaddress + "/W3SVC/" + m_site);
-            PropertyValueCollection pvc = entry.Properties["ServerState"];
-            if (pvc.Value != null)
+            using (DirectoryEntry entry = getDirectoryEntry("IIS://" + m_websiteaddress + "/W3SVC/" + m_site))
             {
-                status = (pvc.Value.Equals(2) ? "Running" : pvc.Value.Equals(4) ? "Stopped" : pvc.Value.Equals(6) ? "Paused" : pvc.Value.ToString());
-            }
+                PropertyValueCollection pvc = entry.Properties["ServerState"];
+                if (pvc.Value != null)
+                {
+                    status = (pvc.Value.Equals(2) ? "Running" : pvc.Value.Equals(4) ? "Stopped" : pvc.Value.Equals(6) ? "Paused" : pvc.Value.ToString());
+                }
 
-            return status + " (" + pvc.Value + ")";
+                return status + " (" + pvc.Value + ")";
+            }
         }
 
         public void StopWebSite(string SiteName)
@@ -426,13 +431,14 @@ namespace IISControlerDll
         /// </summary>
         private  string getSiteIdByName(string siteName)
         {
-            DirectoryEntry iisEntry = getDirectoryEntry("IIS://" + m_websiteaddress + "/W3SVC");
-            foreach (DirectoryEntry siteEntry in iisEntry.Children)
-            {
-                if (siteEntry.SchemaClassName == "IIsWebServer" &&
-                    siteEntry.Properties["ServerComment"].Value.ToString().Equals(siteName, StringComparison.OrdinalIgnoreCase))
-                    return siteEntry.Name;
-            }
+            using (DirectoryEntry iisEntry = getDirectoryEntry("IIS://" + m_websiteaddress + "/W3SVC"))
+                foreach (DirectoryEntry siteEntry in iisEntry.Children)
+                    using (siteEntry)
+                    {
+                        if (siteEntry.SchemaClassName == "IIsWebServer" &&
+                            siteEntry.Properties["ServerComment"].Value.ToString().Equals(siteName, StringComparison.OrdinalIgnoreCase))
+                            return siteEntry.Name;
+                    }
             return null;
         }
 

@@ -150,13 +150,11 @@ namespace IISControlerDll.Tests
         }
 
         [Fact]
-        public void AServerThatIsNotThereGivesItsErrorAsTheOnlyEntry()
+        public void AServerThatIsNotThereIsRaisedWhenListingSites()
         {
             IISControl iis = new IISControl();
             iis.SetWebServerAddress = "no-such-server";
-            string[] sites = iis.WebSites;
-            Assert.Single(sites);
-            Assert.Contains("RPC server is unavailable", sites[0]);
+            Assert.Contains("RPC server is unavailable", Assert.Throws<Exception>(() => iis.WebSites).Message);
         }
     }
 }

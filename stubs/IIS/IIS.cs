@@ -59,7 +59,7 @@ namespace System.DirectoryServices
         }
     }
 
-    public class DirectoryEntry
+    public class DirectoryEntry : IDisposable
     {
         private readonly string path, username, password;
         private MetabaseNode node;
@@ -121,6 +121,9 @@ namespace System.DirectoryServices
             foreach (KeyValuePair<string, PropertyValueCollection> p in properties.Read)
                 Node.Properties[p.Key] = p.Value.Values.ToList();
         }
+
+        /// <summary>Holds no handle: the metabase is in memory.</summary>
+        public void Dispose() { }
 
         /// <summary>CreateNewSite(name, bindings, path) adds a stopped site and returns its id.</summary>
         public object Invoke(string methodName, params object[] args)
