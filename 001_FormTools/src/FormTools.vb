@@ -155,7 +155,7 @@ Public Class FormTools
 #Region "Maskbox"
     Public Sub PropergateMaskBox(ByVal frm As Form, ByVal dt As DataTable, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim ctrls1 As System.Windows.Forms.Control
         Dim msk As MaskedTextBox
         Dim ctrls2 As System.Windows.Forms.Control
@@ -170,14 +170,14 @@ Public Class FormTools
                             ' characters: txt_Surname reads column Surname. A name of four
                             ' characters or fewer gives an empty column name, the lookup fails and
                             ' the box stays cleared.
-                            font_name = Mid(msk.Name, 5, Len(msk.Name))
+                            columname = Mid(msk.Name, 5, Len(msk.Name))
                             Try
                                 ' Clearing before the lookup means a missing column, a DBNull
                                 ' value or an empty table leaves the box blank instead of showing
                                 ' the previous record.
                                 msk.Clear()
                                 ' Only the first row is read, and any failure here is swallowed.
-                                msk.Text = dt.Rows(0).Item(font_name)
+                                msk.Text = dt.Rows(0).Item(columname)
                             Catch ex As Exception
                             End Try
                         End If
@@ -188,10 +188,10 @@ Public Class FormTools
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is MaskedTextBox Then
                             msk1 = ctrls2
-                            font_name = Mid(msk1.Name, 5, Len(msk1.Name))
+                            columname = Mid(msk1.Name, 5, Len(msk1.Name))
                             Try
                                 msk1.Clear()
-                                msk1.Text = dt.Rows(0).Item(font_name)
+                                msk1.Text = dt.Rows(0).Item(columname)
                             Catch ex As Exception
                             End Try
                         End If
@@ -206,15 +206,15 @@ Public Class FormTools
     ''' </summary>
     Public Sub PropergateMaskBox(ByVal frm As Form, ByVal dt As DataTable)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim msk As MaskedTextBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is MaskedTextBox Then
                 msk = ctrls
-                font_name = Mid(msk.Name, 5, Len(msk.Name))
+                columname = Mid(msk.Name, 5, Len(msk.Name))
                 Try
                     msk.Clear()
-                    msk.Text = dt.Rows(0).Item(font_name)
+                    msk.Text = dt.Rows(0).Item(columname)
                 Catch ex As Exception
                 End Try
             End If
@@ -227,7 +227,7 @@ Public Class FormTools
     ''' </summary>
     Public Sub PropergateLables(ByVal frm As Form, ByVal dt As DataTable, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim ctrls1 As System.Windows.Forms.Control
         Dim lbl As Label
         Dim ctrls2 As System.Windows.Forms.Control
@@ -238,9 +238,9 @@ Public Class FormTools
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is Label Then
                             lbl = ctrls1
-                            font_name = Mid(lbl.Name, 4, Len(lbl.Name))
+                            columname = Mid(lbl.Name, 4, Len(lbl.Name))
                             Try
-                                lbl.Text = dt.Rows(0).Item(font_name)
+                                lbl.Text = dt.Rows(0).Item(columname)
                             Catch ex As Exception
                             End Try
                         End If
@@ -251,9 +251,9 @@ Public Class FormTools
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is Label Then
                             lbl1 = ctrls2
-                            font_name = Mid(lbl1.Name, 4, Len(lbl1.Name))
+                            columname = Mid(lbl1.Name, 4, Len(lbl1.Name))
                             Try
-                                lbl1.Text = dt.Rows(0).Item(font_name)
+                                lbl1.Text = dt.Rows(0).Item(columname)
                             Catch ex As Exception
                             End Try
                         End If
@@ -267,14 +267,14 @@ Public Class FormTools
     ''' </summary>
     Public Sub PropergateLables(ByVal frm As Form, ByVal dt As DataTable)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim lbl As Label
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is Label Then
                 lbl = ctrls
-                font_name = Mid(lbl.Name, 4, Len(lbl.Name))
+                columname = Mid(lbl.Name, 4, Len(lbl.Name))
                 Try
-                    lbl.Text = dt.Rows(0).Item(font_name)
+                    lbl.Text = dt.Rows(0).Item(columname)
                 Catch ex As Exception
                 End Try
             End If
@@ -382,13 +382,13 @@ Public Class FormTools
     ''' </summary>
     Public Sub getallchekboxvalues(ByVal frm As Form)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim chk As CheckBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is CheckBox Then
                 chk = ctrls
-                font_name = Mid(chk.Name, 5, Len(chk.Name))
-                returnarrayShortName.Add(font_name)
+                columname = Mid(chk.Name, 5, Len(chk.Name))
+                returnarrayShortName.Add(columname)
                 returnarray.Add(chk.Name)
                 returnarray.Add(chk.Checked)
                 arraylistcounter = arraylistcounter + 1
@@ -397,7 +397,7 @@ Public Class FormTools
     End Sub
     Public Sub getallchekboxvalues(ByVal frm As Form, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim ctrls1 As System.Windows.Forms.Control
         Dim chk As CheckBox
         Dim ctrls2 As System.Windows.Forms.Control
@@ -408,8 +408,8 @@ Public Class FormTools
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is CheckBox Then
                             chk = ctrls1
-                            font_name = Mid(chk.Name, 5, Len(chk.Name))
-                            returnarrayShortName.Add(font_name)
+                            columname = Mid(chk.Name, 5, Len(chk.Name))
+                            returnarrayShortName.Add(columname)
                             returnarray.Add(chk.Name)
                             returnarray.Add(chk.Checked)
                             arraylistcounter = arraylistcounter + 1
@@ -421,8 +421,8 @@ Public Class FormTools
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is CheckBox Then
                             chk1 = ctrls2
-                            font_name = Mid(chk1.Name, 5, Len(chk1.Name))
-                            returnarrayShortName.Add(font_name)
+                            columname = Mid(chk1.Name, 5, Len(chk1.Name))
+                            returnarrayShortName.Add(columname)
                             returnarray.Add(chk1.Name)
                             returnarray.Add(chk1.Checked)
                             arraylistcounter = arraylistcounter + 1
@@ -440,15 +440,15 @@ Public Class FormTools
     ''' </summary>
     Public Sub Propergatecheckboxes(ByVal frm As Form, ByVal dt As DataTable)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim chk As CheckBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is CheckBox Then
                 chk = ctrls
-                font_name = Mid(chk.Name, 5, Len(chk.Name))
+                columname = Mid(chk.Name, 5, Len(chk.Name))
                 Try
                     chk.Checked = False
-                    chk.Checked = CBool(dt.Rows(0).Item(font_name))
+                    chk.Checked = CBool(dt.Rows(0).Item(columname))
                 Catch ex As Exception
                 End Try
             End If
@@ -461,15 +461,15 @@ Public Class FormTools
         dbtool.connectionstring = st_connectionstring
         dt = dbtool.dt(st_sql)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim chk As CheckBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is CheckBox Then
                 chk = ctrls
-                font_name = Mid(chk.Name, 5, Len(chk.Name))
+                columname = Mid(chk.Name, 5, Len(chk.Name))
                 Try
                     chk.Checked = False
-                    chk.Checked = CBool(dt.Rows(0).Item(font_name))
+                    chk.Checked = CBool(dt.Rows(0).Item(columname))
                 Catch ex As Exception
                 End Try
             End If
@@ -477,7 +477,7 @@ Public Class FormTools
     End Sub
     Public Sub Propergatecheckboxes(ByVal frm As Form, ByVal dt As DataTable, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim ctrls1 As System.Windows.Forms.Control
         Dim chk As CheckBox
         Dim ctrls2 As System.Windows.Forms.Control
@@ -488,10 +488,10 @@ Public Class FormTools
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is CheckBox Then
                             chk = ctrls1
-                            font_name = Mid(chk.Name, 5, Len(chk.Name))
+                            columname = Mid(chk.Name, 5, Len(chk.Name))
                             Try
                                 chk.Checked = False
-                                chk.Checked = CBool(dt.Rows(0).Item(font_name))
+                                chk.Checked = CBool(dt.Rows(0).Item(columname))
                             Catch ex As Exception
                             End Try
                         End If
@@ -502,10 +502,10 @@ Public Class FormTools
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is CheckBox Then
                             chk1 = ctrls2
-                            font_name = Mid(chk1.Name, 5, Len(chk1.Name))
+                            columname = Mid(chk1.Name, 5, Len(chk1.Name))
                             Try
                                 chk1.Checked = False
-                                chk1.Checked = CBool(dt.Rows(0).Item(font_name))
+                                chk1.Checked = CBool(dt.Rows(0).Item(columname))
                             Catch ex As Exception
                             End Try
                         End If
@@ -516,7 +516,7 @@ Public Class FormTools
     End Sub
     Public Sub Propergatecheckboxes(ByVal frm As Form, ByVal st_sql As String, ByVal st_connectionstring As String, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         dbtool.connectionstring = st_connectionstring
         dt = dbtool.dt(st_sql)
         Dim ctrls1 As System.Windows.Forms.Control
@@ -529,11 +529,11 @@ Public Class FormTools
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is CheckBox Then
                             chk = ctrls1
-                            font_name = Mid(chk.Name, 5, Len(chk.Name))
+                            columname = Mid(chk.Name, 5, Len(chk.Name))
                             ' Unlike the DataTable overloads, this loop has no Try. A missing
                             ' column, a DBNull value or an empty result raises to the caller, and
                             ' boxes after the failing one keep their old state.
-                            chk.Checked = CBool(dt.Rows(0).Item(font_name))
+                            chk.Checked = CBool(dt.Rows(0).Item(columname))
 
                         End If
                     Next ctrls1
@@ -543,8 +543,8 @@ Public Class FormTools
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is CheckBox Then
                             chk1 = ctrls2
-                            font_name = Mid(chk1.Name, 5, Len(chk1.Name))
-                            chk1.Checked = CBool(dt.Rows(0).Item(font_name))
+                            columname = Mid(chk1.Name, 5, Len(chk1.Name))
+                            chk1.Checked = CBool(dt.Rows(0).Item(columname))
 
                         End If
                     Next ctrls2
@@ -558,17 +558,17 @@ Public Class FormTools
         dbtool.connectionstring = st_connectionstring
         dt = dbtool.dt(st_sql)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim cmb As ComboBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is ComboBox Then
                 cmb = ctrls
-                font_name = Mid(cmb.Name, 5, Len(cmb.Name))
+                columname = Mid(cmb.Name, 5, Len(cmb.Name))
                 Try
                     ' Set twice: a bound combo turns the first -1 back to its first item.
                     cmb.SelectedIndex = -1
                     cmb.SelectedIndex = -1
-                    cmb.SelectedValue = dt.Rows(0).Item(font_name)
+                    cmb.SelectedValue = dt.Rows(0).Item(columname)
                 Catch ex As Exception
                 End Try
             End If
@@ -576,7 +576,7 @@ Public Class FormTools
     End Sub
     Public Sub Propergatecomboboxes(ByVal frm As Form, ByVal st_sql As String, ByVal st_connectionstring As String, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         dbtool.connectionstring = st_connectionstring
         dt = dbtool.dt(st_sql)
         Dim ctrls1 As System.Windows.Forms.Control
@@ -589,11 +589,11 @@ Public Class FormTools
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is ComboBox Then
                             cmb = ctrls1
-                            font_name = Mid(cmb.Name, 5, Len(cmb.Name))
+                            columname = Mid(cmb.Name, 5, Len(cmb.Name))
                             ' No Try here. A missing column, an empty result, or a combo without a
                             ' ValueMember raises to the caller, and combos later in the loop are
                             ' left unchanged.
-                            cmb.SelectedValue = dt.Rows(0).Item(font_name)
+                            cmb.SelectedValue = dt.Rows(0).Item(columname)
 
                         End If
                     Next ctrls1
@@ -603,8 +603,8 @@ Public Class FormTools
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is ComboBox Then
                             cmb1 = ctrls2
-                            font_name = Mid(cmb1.Name, 5, Len(cmb1.Name))
-                            cmb1.SelectedValue = dt.Rows(0).Item(font_name)
+                            columname = Mid(cmb1.Name, 5, Len(cmb1.Name))
+                            cmb1.SelectedValue = dt.Rows(0).Item(columname)
 
                         End If
                     Next ctrls2
@@ -620,16 +620,16 @@ Public Class FormTools
     ''' </summary>
     Public Sub Propergatecomboboxes(ByVal frm As Form, ByVal dt As DataTable)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim cmb As ComboBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is ComboBox Then
                 cmb = ctrls
-                font_name = Mid(cmb.Name, 5, Len(cmb.Name))
+                columname = Mid(cmb.Name, 5, Len(cmb.Name))
                 Try
                     cmb.SelectedIndex = -1
                     cmb.SelectedIndex = -1
-                    cmb.SelectedValue = dt.Rows(0).Item(font_name)
+                    cmb.SelectedValue = dt.Rows(0).Item(columname)
                 Catch ex As Exception
                 End Try
             End If
@@ -637,7 +637,7 @@ Public Class FormTools
     End Sub
     Public Sub Propergatecomboboxes(ByVal frm As Form, ByVal dt As DataTable, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim ctrls1 As System.Windows.Forms.Control
         Dim cmb As ComboBox
         Dim ctrls2 As System.Windows.Forms.Control
@@ -648,11 +648,11 @@ Public Class FormTools
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is ComboBox Then
                             cmb = ctrls1
-                            font_name = Mid(cmb.Name, 5, Len(cmb.Name))
+                            columname = Mid(cmb.Name, 5, Len(cmb.Name))
                             Try
                                 cmb.SelectedIndex = -1
                                 cmb.SelectedIndex = -1
-                                cmb.SelectedValue = dt.Rows(0).Item(font_name)
+                                cmb.SelectedValue = dt.Rows(0).Item(columname)
                             Catch ex As Exception
                             End Try
 
@@ -664,11 +664,11 @@ Public Class FormTools
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is ComboBox Then
                             cmb1 = ctrls2
-                            font_name = Mid(cmb1.Name, 5, Len(cmb1.Name))
+                            columname = Mid(cmb1.Name, 5, Len(cmb1.Name))
                             Try
                                 cmb1.SelectedIndex = -1
                                 cmb1.SelectedIndex = -1
-                                cmb1.SelectedValue = dt.Rows(0).Item(font_name)
+                                cmb1.SelectedValue = dt.Rows(0).Item(columname)
                             Catch ex As Exception
                             End Try
                         End If
@@ -1073,15 +1073,15 @@ Public Class FormTools
     ''' </summary>
     Public Sub Propergatetextboxes(ByVal frm As Form, ByVal dt As DataTable)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
-        Dim font As TextBox
+        Dim columname As String = ""
+        Dim txt As TextBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is TextBox Then
-                font = ctrls
-                font_name = Mid(font.Name, 5, Len(font.Name))
+                txt = ctrls
+                columname = Mid(txt.Name, 5, Len(txt.Name))
                 Try
-                    font.Clear()
-                    font.Text = dt.Rows(0).Item(font_name)
+                    txt.Clear()
+                    txt.Text = dt.Rows(0).Item(columname)
                 Catch ex As Exception
                 End Try
             End If
@@ -1091,15 +1091,15 @@ Public Class FormTools
         dbtool.connectionstring = st_connectionstring
         dt = dbtool.dt(st_sql)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
-        Dim font As TextBox
+        Dim columname As String = ""
+        Dim txt As TextBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is TextBox Then
-                font = ctrls
-                font_name = Mid(font.Name, 5, Len(font.Name))
+                txt = ctrls
+                columname = Mid(txt.Name, 5, Len(txt.Name))
                 Try
-                    font.Clear()
-                    font.Text = dt.Rows(0).Item(font_name)
+                    txt.Clear()
+                    txt.Text = dt.Rows(0).Item(columname)
                 Catch ex As Exception
                 End Try
             End If
@@ -1107,21 +1107,21 @@ Public Class FormTools
     End Sub
     Public Sub Propergatetextboxes(ByVal frm As Form, ByVal dt As DataTable, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim ctrls1 As System.Windows.Forms.Control
-        Dim font As TextBox
+        Dim txt As TextBox
         Dim ctrls2 As System.Windows.Forms.Control
-        Dim fonta1 As TextBox
+        Dim txt1 As TextBox
         For Each ctrls In frm.Controls
             If ctrls.Name = pannel Then
                 If TypeOf ctrls Is Panel Then
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is TextBox Then
-                            font = ctrls1
-                            font_name = Mid(font.Name, 5, Len(font.Name))
+                            txt = ctrls1
+                            columname = Mid(txt.Name, 5, Len(txt.Name))
                             Try
-                                font.Clear()
-                                font.Text = dt.Rows(0).Item(font_name)
+                                txt.Clear()
+                                txt.Text = dt.Rows(0).Item(columname)
                             Catch ex As Exception
                             End Try
                         End If
@@ -1131,11 +1131,11 @@ Public Class FormTools
                 If TypeOf ctrls Is Panel Then
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is TextBox Then
-                            fonta1 = ctrls2
-                            font_name = Mid(fonta1.Name, 5, Len(fonta1.Name))
+                            txt1 = ctrls2
+                            columname = Mid(txt1.Name, 5, Len(txt1.Name))
                             Try
-                                fonta1.Clear()
-                                fonta1.Text = dt.Rows(0).Item(font_name)
+                                txt1.Clear()
+                                txt1.Text = dt.Rows(0).Item(columname)
                             Catch ex As Exception
                             End Try
                         End If
@@ -1146,24 +1146,24 @@ Public Class FormTools
     End Sub
     Public Sub Propergatetextboxes(ByVal frm As Form, ByVal st_sql As String, ByVal st_connectionstring As String, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         dbtool.connectionstring = st_connectionstring
         dt = dbtool.dt(st_sql)
         Dim ctrls1 As System.Windows.Forms.Control
-        Dim font As TextBox
+        Dim txt As TextBox
         Dim ctrls2 As System.Windows.Forms.Control
-        Dim fonta1 As TextBox
+        Dim txt1 As TextBox
         For Each ctrls In frm.Controls
             If ctrls.Name = pannel Then
                 If TypeOf ctrls Is Panel Then
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is TextBox Then
-                            font = ctrls1
-                            font_name = Mid(font.Name, 5, Len(font.Name))
+                            txt = ctrls1
+                            columname = Mid(txt.Name, 5, Len(txt.Name))
                             ' No Try here, so the first missing column, DBNull value or empty
                             ' result raises to the caller. Boxes not yet reached keep their old
                             ' text.
-                            font.Text = dt.Rows(0).Item(font_name)
+                            txt.Text = dt.Rows(0).Item(columname)
 
                         End If
                     Next ctrls1
@@ -1172,9 +1172,9 @@ Public Class FormTools
                 If TypeOf ctrls Is Panel Then
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is TextBox Then
-                            fonta1 = ctrls2
-                            font_name = Mid(fonta1.Name, 5, Len(fonta1.Name))
-                            fonta1.Text = dt.Rows(0).Item(font_name)
+                            txt1 = ctrls2
+                            columname = Mid(txt1.Name, 5, Len(txt1.Name))
+                            txt1.Text = dt.Rows(0).Item(columname)
 
                         End If
                     Next ctrls2
@@ -1260,15 +1260,15 @@ Public Class FormTools
     ''' </summary>
     Public Sub getalltextboxvalues(ByVal frm As Form)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
-        Dim font As TextBox
+        Dim columname As String = ""
+        Dim txt As TextBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is TextBox Then
-                font = ctrls
-                font_name = Mid(font.Name, 5, Len(font.Name))
-                returnarrayShortName.Add(font_name)
-                returnarray.Add(font.Name)
-                returnarray.Add(font.Text)
+                txt = ctrls
+                columname = Mid(txt.Name, 5, Len(txt.Name))
+                returnarrayShortName.Add(columname)
+                returnarray.Add(txt.Name)
+                returnarray.Add(txt.Text)
                 arraylistcounter = arraylistcounter + 1
             End If
         Next ctrls
@@ -1278,36 +1278,36 @@ Public Class FormTools
     ''' </summary>
     Public Sub getallcomboboxvalues(ByVal frm As Form)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
-        Dim font As ComboBox
+        Dim columname As String = ""
+        Dim cmb As ComboBox
         For Each ctrls In frm.Controls
             If TypeOf ctrls Is ComboBox Then
-                font = ctrls
-                font_name = Mid(font.Name, 5, Len(font.Name))
-                returnarrayShortName.Add(font_name)
-                returnarray.Add(font.Name)
-                returnarray.Add(font.SelectedValue)
+                cmb = ctrls
+                columname = Mid(cmb.Name, 5, Len(cmb.Name))
+                returnarrayShortName.Add(columname)
+                returnarray.Add(cmb.Name)
+                returnarray.Add(cmb.SelectedValue)
                 arraylistcounter = arraylistcounter + 1
             End If
         Next ctrls
     End Sub
     Public Sub getallcomboboxvalues(ByVal frm As Form, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim ctrls1 As System.Windows.Forms.Control
-        Dim font As ComboBox
+        Dim cmb As ComboBox
         Dim ctrls2 As System.Windows.Forms.Control
-        Dim fonta1 As ComboBox
+        Dim cmb1 As ComboBox
         For Each ctrls In frm.Controls
             If ctrls.Name = pannel Then
                 If TypeOf ctrls Is Panel Then
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is ComboBox Then
-                            font = ctrls1
-                            font_name = Mid(font.Name, 5, Len(font.Name))
-                            returnarrayShortName.Add(font_name)
-                            returnarray.Add(font.Name)
-                            returnarray.Add(font.SelectedValue)
+                            cmb = ctrls1
+                            columname = Mid(cmb.Name, 5, Len(cmb.Name))
+                            returnarrayShortName.Add(columname)
+                            returnarray.Add(cmb.Name)
+                            returnarray.Add(cmb.SelectedValue)
                             arraylistcounter = arraylistcounter + 1
                         End If
                     Next ctrls1
@@ -1316,11 +1316,11 @@ Public Class FormTools
                 If TypeOf ctrls Is Panel Then
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is ComboBox Then
-                            fonta1 = ctrls2
-                            font_name = Mid(fonta1.Name, 5, Len(fonta1.Name))
-                            returnarrayShortName.Add(font_name)
-                            returnarray.Add(fonta1.Name)
-                            returnarray.Add(fonta1.SelectedValue)
+                            cmb1 = ctrls2
+                            columname = Mid(cmb1.Name, 5, Len(cmb1.Name))
+                            returnarrayShortName.Add(columname)
+                            returnarray.Add(cmb1.Name)
+                            returnarray.Add(cmb1.SelectedValue)
                             arraylistcounter = arraylistcounter + 1
                         End If
                     Next ctrls2
@@ -1330,21 +1330,21 @@ Public Class FormTools
     End Sub
     Public Sub getalltextboxvalues(ByVal frm As Form, ByVal pannel As String)
         Dim ctrls As System.Windows.Forms.Control = New System.Windows.Forms.Control()
-        Dim font_name As String = ""
+        Dim columname As String = ""
         Dim ctrls1 As System.Windows.Forms.Control
-        Dim font As TextBox
+        Dim txt As TextBox
         Dim ctrls2 As System.Windows.Forms.Control
-        Dim fonta1 As TextBox
+        Dim txt1 As TextBox
         For Each ctrls In frm.Controls
             If ctrls.Name = pannel Then
                 If TypeOf ctrls Is Panel Then
                     For Each ctrls1 In ctrls.Controls
                         If TypeOf ctrls1 Is TextBox Then
-                            font = ctrls1
-                            font_name = Mid(font.Name, 5, Len(font.Name))
-                            returnarrayShortName.Add(font_name)
-                            returnarray.Add(font.Name)
-                            returnarray.Add(font.Text)
+                            txt = ctrls1
+                            columname = Mid(txt.Name, 5, Len(txt.Name))
+                            returnarrayShortName.Add(columname)
+                            returnarray.Add(txt.Name)
+                            returnarray.Add(txt.Text)
                             arraylistcounter = arraylistcounter + 1
                         End If
                     Next ctrls1
@@ -1353,11 +1353,11 @@ Public Class FormTools
                 If TypeOf ctrls Is Panel Then
                     For Each ctrls2 In ctrls.Controls
                         If TypeOf ctrls2 Is TextBox Then
-                            fonta1 = ctrls2
-                            font_name = Mid(fonta1.Name, 5, Len(fonta1.Name))
-                            returnarrayShortName.Add(font_name)
-                            returnarray.Add(fonta1.Name)
-                            returnarray.Add(fonta1.Text)
+                            txt1 = ctrls2
+                            columname = Mid(txt1.Name, 5, Len(txt1.Name))
+                            returnarrayShortName.Add(columname)
+                            returnarray.Add(txt1.Name)
+                            returnarray.Add(txt1.Text)
                             arraylistcounter = arraylistcounter + 1
                         End If
                     Next ctrls2
