@@ -744,9 +744,7 @@ Public Class FormTools
         Try
             Return grd(SelectedCells, grd.CurrentCell.RowIndex).Value
         Catch ex As Exception
-            Dim message As Object
-            message = ex.ToString()
-            Throw New Exception(message)
+            Throw New Exception(ex.ToString())
         End Try
     End Function
     ''' <summary>
@@ -763,9 +761,7 @@ Public Class FormTools
             ' columname must be the Name of a grid column, not its header text.
             Return grd(columname, e.RowIndex).Value
         Catch ex As Exception
-            Dim message As Object
-            message = ex.ToString()
-            Throw New Exception(message)
+            Throw New Exception(ex.ToString())
         End Try
     End Function
     Private columarray As New ArrayList
@@ -789,7 +785,7 @@ Public Class FormTools
     Public Sub grid(ByVal grd As DataGridView, ByVal st_sql As String, ByVal st_connectionstring As String, Optional ByVal AutoGenerateColumns As Boolean = False, Optional ByVal AllowUserToDeleteRows As Boolean = False, Optional ByVal AllowUserToAddRows As Boolean = False, Optional ByVal AllowUserToResizeColumns As Boolean = False, Optional ByVal AllowUserToOrderColumns As Boolean = False)
         Dim i As Integer = 0
         Dim arraylcount As Integer = 0
-        Dim arraylcount1 As Integer = 0
+        Dim columid As Integer = 0
         dbtool.connectionstring = st_connectionstring
         dt = dbtool.dt(st_sql)
         ' Set before DataSource so it governs the columns created for this binding. With the
@@ -807,10 +803,10 @@ Public Class FormTools
                 For i = 1 To columarraycounter
                     ' arraylcount advances by 4 per column, so +3 is the index, +0 the header, +1 the
                     ' visibility and +2 the width.
-                    arraylcount1 = columarray(arraylcount + 3)
-                    grd.Columns(arraylcount1).HeaderText = columarray(arraylcount)
-                    grd.Columns(arraylcount1).Visible = columarray(arraylcount + 1)
-                    grd.Columns(arraylcount1).Width = columarray(arraylcount + 2)
+                    columid = columarray(arraylcount + 3)
+                    grd.Columns(columid).HeaderText = columarray(arraylcount)
+                    grd.Columns(columid).Visible = columarray(arraylcount + 1)
+                    grd.Columns(columid).Width = columarray(arraylcount + 2)
                     arraylcount = arraylcount + 4
                 Next i
             End If
@@ -826,7 +822,7 @@ Public Class FormTools
     Public Sub grid(ByVal grd As DataGridView, ByVal dt As DataTable, Optional ByVal AutoGenerateColumns As Boolean = False, Optional ByVal AllowUserToDeleteRows As Boolean = False, Optional ByVal AllowUserToAddRows As Boolean = False, Optional ByVal AllowUserToResizeColumns As Boolean = False, Optional ByVal AllowUserToOrderColumns As Boolean = False)
         Dim i As Integer = 0
         Dim arraylcount As Integer = 0
-        Dim arraylcount1 As Integer = 0
+        Dim columid As Integer = 0
         ' Same order as the SQL overload: AutoGenerateColumns is set before binding so it applies
         ' to this table.
         grd.AutoGenerateColumns = AutoGenerateColumns
@@ -839,10 +835,10 @@ Public Class FormTools
         Try
             If columarraycounter >= 1 Then
                 For i = 1 To columarraycounter
-                    arraylcount1 = columarray(arraylcount + 3)
-                    grd.Columns(arraylcount1).HeaderText = columarray(arraylcount)
-                    grd.Columns(arraylcount1).Visible = columarray(arraylcount + 1)
-                    grd.Columns(arraylcount1).Width = columarray(arraylcount + 2)
+                    columid = columarray(arraylcount + 3)
+                    grd.Columns(columid).HeaderText = columarray(arraylcount)
+                    grd.Columns(columid).Visible = columarray(arraylcount + 1)
+                    grd.Columns(columid).Width = columarray(arraylcount + 2)
                     arraylcount = arraylcount + 4
                 Next i
             End If
