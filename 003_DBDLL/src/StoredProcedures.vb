@@ -79,7 +79,7 @@ Public Class StoredProcedures
         Dim cmd As SqlCommand = Nothing
         Dim iParam As Long = 0
         Dim oParam As Long = 0
-        Dim pop As Long = 0
+        Dim rParam As Long = 0
 
         ' Index 0 is never filled; the loops below use 1 to the count.
         Dim param(0 To GlobalItems.lo_storeparam) As SqlParameter ' defines a sqlparameter of dimension lo_storeparam
@@ -173,21 +173,21 @@ Public Class StoredProcedures
 
             '-----------------------------RETURN----------------------------
             pt = 0
-            For pop = 1 To GlobalItems.lo_storeparamret
+            For rParam = 1 To GlobalItems.lo_storeparamret
                 pt = re_po
                 Select Case GlobalItems.setstoreparameterret.Item(pt + 3)
 
                     Case = 0
 
-                        returnparam(pop) = cmd.Parameters.Add(GlobalItems.setstoreparameterret.Item(pt), GlobalItems.setstoreparameterret.Item(pt + 1))
+                        returnparam(rParam) = cmd.Parameters.Add(GlobalItems.setstoreparameterret.Item(pt), GlobalItems.setstoreparameterret.Item(pt + 1))
                     Case Else
 
 
-                        returnparam(pop) = cmd.Parameters.Add(GlobalItems.setstoreparameterret.Item(pt), GlobalItems.setstoreparameterret.Item(pt + 1), GlobalItems.setstoreparameterret.Item(pt + 3))
+                        returnparam(rParam) = cmd.Parameters.Add(GlobalItems.setstoreparameterret.Item(pt), GlobalItems.setstoreparameterret.Item(pt + 1), GlobalItems.setstoreparameterret.Item(pt + 3))
 
                 End Select
 
-                returnparam(pop).Direction = ParameterDirection.ReturnValue
+                returnparam(rParam).Direction = ParameterDirection.ReturnValue
 
                 re_po = re_po + 4
             Next
@@ -205,7 +205,7 @@ Public Class StoredProcedures
             pt = 0
 
 
-            For pop = 1 To GlobalItems.lo_storeparamret
+            For rParam = 1 To GlobalItems.lo_storeparamret
 
                 pt = re_po
                 Return_SArray.Add(cmd.Parameters.Item(GlobalItems.setstoreparameterret.Item(pt)).Value)
