@@ -112,7 +112,7 @@ namespace IISControlerDll
                 {
                     // On any failure, the exception's message is raised to the caller, never
                     // returned as if it were a site name.
-                    throw new Exception(ee.Message.ToString(), ee);
+                    throw new Exception(ee.Message, ee);
                 }
                 return websitenamelist.ToArray();
             }
@@ -131,10 +131,8 @@ namespace IISControlerDll
 
             String entryPath = "IIS://" + m_websiteaddress + "/w3svc/" + SiteID;
             using (DirectoryEntry iis = new DirectoryEntry(entryPath, m_username, m_password))
-            using (DirectoryEntry vdir = new DirectoryEntry(entryPath + "/Root", m_username, m_password))
             {
                 PropertyValueCollection bindings = iis.Properties["ServerBindings"];
-                PropertyCollection properties = vdir.Properties;
 
                 foreach (object Obj in bindings)
                 {
@@ -214,8 +212,6 @@ namespace IISControlerDll
             if (m_hostheader.Length == 0)
                 throw new Exception("Please enter the host header");
 
-            string websitename = m_WebSiteName;
-            string websitepath = m_WebSitePath;
             string portnumber = m_portnumber.ToString();
             string hostbinding = "";
 
@@ -230,7 +226,7 @@ namespace IISControlerDll
             DirectoryEntry d = new DirectoryEntry("IIS://" + m_websiteaddress + "/w3svc", m_username, m_password);
             // CreateNewSite takes the display name, an array of binding strings and the root
             // folder, in that order.
-            object[] om = new object[] { websitename, new object[] { hostbinding }, websitepath };
+            object[] om = new object[] { m_WebSiteName, new object[] { hostbinding }, m_WebSitePath };
             d.Invoke("CreateNewSite", om);
         }
 
@@ -302,7 +298,7 @@ namespace IISControlerDll
             {
                 string val = Obj.ToString();
                 bindingval = val.Split(':');
-                m_basestring = Obj.ToString();
+                m_basestring = val;
                 m_ipaddress = bindingval[0];
                 m_portnumber = bindingval[1];
                 m_hostheader = bindingval[2];
